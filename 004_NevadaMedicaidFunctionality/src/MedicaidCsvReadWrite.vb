@@ -1,5 +1,5 @@
 Imports System.Collections.Generic
-Imports ezMail
+Imports ezemail
 Imports ezLog
 Imports CwCsvHelper
 Imports System.Text
@@ -340,7 +340,7 @@ Public Class MedicaidCsvReadWrite
                 sb.AppendLine()
                 sb.AppendLine(writers.SummaryString())
 
-                ezMail.ezMail.SendEmail("PDI Client Summary: " & Today, sb.ToString(), mEmSetup, False)
+                ezemail.ezemail.SendEmail("PDI Client Summary: " & Today, sb.ToString(), mEmSetup, False)
 
                 Console.WriteLine("All Clients Summary")
                 Console.WriteLine()
@@ -358,7 +358,7 @@ Public Class MedicaidCsvReadWrite
             sbx.AppendLine("There was an errror processing client. Job did not run:")
             sbx.AppendLine(ex.Message)
             sbx.AppendLine(ex.StackTrace)
-            ezMail.ezMail.SendEmail("PDI Client Summary Error: " & Today, sbx.ToString, mEmSetup, False)
+            ezemail.ezemail.SendEmail("PDI Client Summary Error: " & Today, sbx.ToString, mEmSetup, False)
 
         End Try
 

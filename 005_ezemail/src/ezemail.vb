@@ -139,14 +139,14 @@ Public Class ezemail
                 msg = New MimeKit.MimeMessage
 
                 Try
-                    msg.From.Add(New MimeKit.MailboxAddress(EMSetup.FromEmail))
+                    msg.From.Add(New MimeKit.MailboxAddress("", EMSetup.FromEmail))
                 Catch ex As Exception
                     Throw
                 End Try
 
                 Try
                     For Each s As String In EMSetup.RecipientList
-                        msg.To.Add(New MimeKit.MailboxAddress(s))
+                        msg.To.Add(New MimeKit.MailboxAddress("", s))
                     Next
                 Catch ex As Exception
                     Throw
