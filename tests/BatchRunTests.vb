@@ -37,7 +37,7 @@ Public Class BatchRunTests
             p.StandardOutput.ReadToEnd()
             p.WaitForExit()
         End Using
-        Return File.ReadAllText(Path.Combine(mDir, "D:\DwssMedicaid\Log", "log" & Now.ToString("-yyyy-MM-dd") & ".txt"))
+        Return File.ReadAllText(Path.Combine(mDir, "D:\DwssMedicaid\Log", ezlog.ezlog.Instance().LogNameToday()))
     End Function
 
     Private Function PutCsv(folder As String, name As String) As String
@@ -55,14 +55,13 @@ Public Class BatchRunTests
         End Using
     End Function
 
-    Private Sub MakeOutputDirs()
+    Public Sub New()
         Directory.CreateDirectory(Path.Combine(mDir, "work"))
         Directory.CreateDirectory(Path.Combine(mDir, "out"))
     End Sub
 
     <Fact>
     Public Sub FolderModeZipsEachProviderMovesTheCsvMailsTheSummaryAndLogs()
-        MakeOutputDirs()
         PutCsv("in/dwss_batch1.csv", "dwss_clients.csv")
         Dim log = Run()
 
@@ -88,7 +87,6 @@ Public Class BatchRunTests
 
     <Fact>
     Public Sub SingleFileModeMovesTheFileWithTheDatePrefix()
-        MakeOutputDirs()
         Directory.CreateDirectory(Path.Combine(mDir, "processed"))
         Dim csv = PutCsv("single", "clients.csv")
         Run("ParamFileSelPattern", "", "ParameterCsvFileName", csv)
@@ -101,7 +99,6 @@ Public Class BatchRunTests
 
     <Fact>
     Public Sub AFailedCallBecomesTheClientsRowAndAMissingWorkingDirectoryStopsTheRun()
-        MakeOutputDirs()
         PutCsv("in/dwss_batch1.csv", "dwss_clients.csv")
         Run("DwssApiUrl", "http://127.0.0.1:" & FreePort() & "/")
         Dim desert = ZipLines("Desert_Clinic", "exp_client.csv")
