@@ -16,7 +16,7 @@ namespace ezlog
         private Timer mTimer;
         private string mLogDirectory;
         private string mAppName;
-        private static ezlog mEzLog = null;
+        private static ezlog mEzLog = new ezlog();
 
 
 

@@ -167,27 +167,29 @@ Public Class ezemail
 
                 logStream = New MemoryStream()
 
-                Dim sc As New MailKit.Net.Smtp.SmtpClient(New ProtocolLogger(logStream, False))
+                Using sc As New MailKit.Net.Smtp.SmtpClient(New ProtocolLogger(logStream, False))
 
-                If EMSetup.RequiresSSL Then
-                    sc.Connect(EMSetup.ServerAddress, EMSetup.Port, CType(EMSetup.SecurityOptionsIndex, SecureSocketOptions))
-                Else
-                    sc.Connect(EMSetup.ServerAddress, EMSetup.Port, SecureSocketOptions.None)
-                End If
+                    If EMSetup.RequiresSSL Then
+                        sc.Connect(EMSetup.ServerAddress, EMSetup.Port, CType(EMSetup.SecurityOptionsIndex, SecureSocketOptions))
+                    Else
+                        sc.Connect(EMSetup.ServerAddress, EMSetup.Port, SecureSocketOptions.None)
+                    End If
 
-                If EMSetup.RequiresAuthentication Then
-                    sc.Authenticate(EMSetup.UserName, EMSetup.Pwd)
-                End If
+                    If EMSetup.RequiresAuthentication Then
+                        sc.Authenticate(EMSetup.UserName, getStringFromSecureString(Decrypt(EMSetup.Pwd, key)))
+                    End If
 
-                sc.Send(msg)
+                    sc.Send(msg)
 
-                sc.Disconnect(True)
+                    sc.Disconnect(True)
 
-                logStream.Position = 0
+                    ' The client's logger owns logStream, so the log is read before the client is disposed.
+                    logStream.Position = 0
 
-                slog = New StreamReader(logStream)
+                    slog = New StreamReader(logStream)
 
-                smtpClientLog = slog.ReadToEnd
+                    smtpClientLog = slog.ReadToEnd
+                End Using
 
             Catch ex As Exception
                 Throw
