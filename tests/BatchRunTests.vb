@@ -63,6 +63,8 @@ Public Class BatchRunTests
     <Fact>
     Public Sub FolderModeZipsEachProviderMovesTheCsvMailsTheSummaryAndLogs()
         PutCsv("in/dwss_batch1.csv", "dwss_clients.csv")
+        Dim nested = PutCsv("in/dwss_batch2.csv/nested", "dwss_clients.csv")
+        Dim earlier = PutCsv("processed", "dwss_clients.csv")
         Dim log = Run()
 
         Dim desert = ZipLines("Desert_Clinic", "exp_client.csv")
@@ -74,8 +76,10 @@ Public Class BatchRunTests
         Assert.StartsWith("E1004,,,2024,May,X1,""Missing SSN, UPI and MedicaidId."",", valley(2))
         Assert.Equal("""Valley Health, Inc."",""Valley Health, Inc."",Medicaid CSV", ZipLines("Valley_Health_Inc", "exp_provider.csv")(1))
 
-        Assert.True(File.Exists(Path.Combine(mDir, "processed", "dwss_clients.csv")))
+        Assert.True(File.Exists(earlier))
+        Assert.True(File.Exists(Path.Combine(mDir, "processed", "dwss_clients_2.csv")))
         Assert.False(Directory.Exists(Path.Combine(mDir, "in", "dwss_batch1.csv")))
+        Assert.True(File.Exists(nested))
 
         Dim mail = mSmtp.ReceivedEmail.Single()
         Assert.StartsWith("PDI Client Summary: ", mail.Headers("Subject"))
@@ -86,15 +90,20 @@ Public Class BatchRunTests
     End Sub
 
     <Fact>
-    Public Sub SingleFileModeMovesTheFileWithTheDatePrefix()
-        Directory.CreateDirectory(Path.Combine(mDir, "processed"))
+    Public Sub SingleFileModeMovesTheFileWithTheDatePrefixAndKeepsProvidersWithTheSameFileNameApart()
         Dim csv = PutCsv("single", "clients.csv")
+        File.WriteAllText(csv, File.ReadAllText(csv).Replace("E1004,""Valley Health, Inc.""", "E1004,Valley Health Inc"))
         Run("ParamFileSelPattern", "", "ParameterCsvFileName", csv)
 
-        Assert.Equal(2, Directory.GetFiles(Path.Combine(mDir, "out")).Length)
+        Assert.Equal(3, Directory.GetFiles(Path.Combine(mDir, "out")).Length)
         Assert.False(File.Exists(csv))
         Assert.True(File.Exists(Path.Combine(mDir, "processed", Today.ToString("yyyyMMdd") & "clients.csv")))
-        Assert.Equal(1, mSmtp.ReceivedEmailCount)
+        Assert.Equal("PDI Client Summary: " & Today, mSmtp.ReceivedEmail.Single().Headers("Subject"))
+
+        PutCsv("single", "clients.csv")
+        Run("ParamFileSelPattern", "", "ParameterCsvFileName", csv)
+        Assert.True(File.Exists(Path.Combine(mDir, "processed", Today.ToString("yyyyMMdd") & "clients_2.csv")))
+        Assert.Equal(5, Directory.GetFiles(Path.Combine(mDir, "out")).Length)
     End Sub
 
     <Fact>

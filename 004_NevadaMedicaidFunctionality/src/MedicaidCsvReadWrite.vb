@@ -18,7 +18,7 @@ Public Class MedicaidCsvReadWrite
         Private w As CwCsvDiskWriter
         Private annualCSV As CwCsvDiskWriter
         Public Sub New(providerNm As String, headers As List(Of String), workingDir As String)
-            DirPath = IO.Path.Combine(workingDir, GetConformableColumnName(providerNm) & Now.ToString("_yyyyMMdd_hhmmss"))
+            DirPath = FreePath(IO.Path.Combine(workingDir, GetConformableColumnName(providerNm) & Now.ToString("_yyyyMMdd_hhmmss")))
             IO.Directory.CreateDirectory(DirPath)
             ProviderName = providerNm
 
@@ -98,7 +98,7 @@ Public Class MedicaidCsvReadWrite
             annualCSV.WriteField(csvParamRdr.GetField("Gender"))
             annualCSV.WriteField(csvParamRdr.GetField("Gender"))
             annualCSV.WriteField(csvParamRdr.GetField("MedicaidEligibleYearClnCustom"))
-            annualCSV.WriteField(csvParamRdr.GetField(reply.MedicaidId))
+            annualCSV.WriteField(reply.MedicaidId)
             annualCSV.WriteField(reply.Upi)
             annualCSV.WriteField(Now.ToString("yyyy"))
             annualCSV.WriteField(Months(Now.ToString("MM")))
@@ -162,7 +162,7 @@ Public Class MedicaidCsvReadWrite
         Public Sub Finish(pdiDir As String, pidSource As String)
             w.Finish()
             If Not IsNothing(annualCSV) Then annualCSV.Finish()
-            IO.Compression.ZipFile.CreateFromDirectory(DirPath, IO.Path.Combine(pdiDir, GetConformableColumnName(Me.ProviderName) & Now.ToString("_yyyyMMdd_hhmmss") & ".zip"))
+            IO.Compression.ZipFile.CreateFromDirectory(DirPath, FreePath(IO.Path.Combine(pdiDir, GetConformableColumnName(Me.ProviderName) & Now.ToString("_yyyyMMdd_hhmmss") & ".zip")))
             IO.Directory.Delete(DirPath, True)
         End Sub
     End Class
@@ -407,6 +407,21 @@ Public Class MedicaidCsvReadWrite
         Next
 
         Return val
+    End Function
+
+    ''' <summary>
+    ''' Gives the path itself while nothing is there, else the first free one with _2, _3 and on
+    ''' before the extension, so a file or directory already on disk is never reused. For example,
+    ''' two provider names that conform to the same text get their own directories and zips.
+    ''' </summary>
+    Public Shared Function FreePath(path As String) As String
+        Dim n As Integer = 1
+        Dim free As String = path
+        While IO.File.Exists(free) OrElse IO.Directory.Exists(free)
+            n += 1
+            free = IO.Path.Combine(IO.Path.GetDirectoryName(path), IO.Path.GetFileNameWithoutExtension(path) & "_" & n & IO.Path.GetExtension(path))
+        End While
+        Return free
     End Function
 
 End Class

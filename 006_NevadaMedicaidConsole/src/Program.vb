@@ -69,19 +69,21 @@ Module Program
                         If Not IO.Directory.Exists(siteSettings.Setting("ProcessedFilesDir")) Then
                             IO.Directory.CreateDirectory(siteSettings.Setting("ProcessedFilesDir"))
                         End If
-                        ' No date prefix is added here, so a name already in ProcessedFilesDir
-                        ' makes the move throw.
-                        IO.File.Move(File, IO.Path.Combine(siteSettings.Setting("ProcessedFilesDir"), IO.Path.GetFileName(File)))
+                        ' No date prefix is added here; a name already in ProcessedFilesDir gets a
+                        ' number, so the earlier file stays.
+                        IO.File.Move(File, MedicaidCsvReadWrite.FreePath(IO.Path.Combine(siteSettings.Setting("ProcessedFilesDir"), IO.Path.GetFileName(File))))
                     Next
-                    ' The delete is recursive and removes nested subfolders that were never read.
-                    IO.Directory.Delete(Dir, True)
+                    ' Nested subfolders are never read, so a folder that still holds files in them
+                    ' is kept.
+                    If Not IO.Directory.EnumerateFiles(Dir, "*", IO.SearchOption.AllDirectories).Any() Then IO.Directory.Delete(Dir, True)
                 Next
             Else
                 Dim medicaidService As New MedicaidCsvReadWrite(parameterCsvFileName, csvOutWorkingDir, pdiOutputDir, mc)
                 medicaidService.ProcessParamList(dwssSqe)
-                ' The yyyyMMdd prefix keeps runs on different days apart. Two runs on the same day
-                ' still share a name.
-                IO.File.Move(parameterCsvFileName, IO.Path.Combine(siteSettings.Setting("ProcessedFilesDir"), Format(Today, "yyyyMMdd") & IO.Path.GetFileName(parameterCsvFileName)))
+                ' The yyyyMMdd prefix keeps runs on different days apart. A second run on the same
+                ' day gets a number after the name.
+                IO.Directory.CreateDirectory(siteSettings.Setting("ProcessedFilesDir"))
+                IO.File.Move(parameterCsvFileName, MedicaidCsvReadWrite.FreePath(IO.Path.Combine(siteSettings.Setting("ProcessedFilesDir"), Format(Today, "yyyyMMdd") & IO.Path.GetFileName(parameterCsvFileName))))
             End If
             Console.WriteLine("Done.")
         Catch ex As Exception
