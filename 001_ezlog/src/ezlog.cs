@@ -16,7 +16,7 @@ namespace ezlog
         private Timer mTimer;
         private string mLogDirectory;
         private string mAppName;
-        private static ezlog mEzLog = new ezlog();
+        private static readonly ezlog mEzLog = new ezlog();
 
 
 
@@ -30,8 +30,6 @@ namespace ezlog
 
         public static ezlog Instance()
         {
-            if (mEzLog == null)
-                mEzLog = new ezlog();
             return mEzLog;
         }
 
