@@ -6,27 +6,27 @@ Imports ezjson
 ''' </summary>
 Public Class AdapEligibilityReply
     Public Sub New(pReply As Dictionary(Of String, JSONValue))
-        Dim strOfAttribute As JSONRval = ezJson.JSON.GetValueOf("status", pReply)
-        If strOfAttribute.Found Then
-            Me.Status = strOfAttribute.Rval.GetKnownString()
+        Dim status As JSONRval = ezjson.JSON.GetValueOf("status", pReply)
+        If status.Found Then
+            Me.Status = status.Rval.GetKnownString()
         End If
 
-        Dim medicaidId = ezJson.JSON.GetValueOf("medicaid_id", pReply)
+        Dim medicaidId = ezjson.JSON.GetValueOf("medicaid_id", pReply)
         If medicaidId.Found Then Me.MedicaidId = medicaidId.Rval.GetKnownString()
 
         ' Somehow upi is not always coming through from adap elig, though it is with an eligibility call for AdAP, even if it's not "100." Why? We will see.
-        Dim upi = ezJson.JSON.GetValueOf("dwss_upi", pReply)
+        Dim upi = ezjson.JSON.GetValueOf("dwss_upi", pReply)
         If upi.Found Then Me.Upi = upi.Rval.GetKnownString()
 
-        Dim aidCode = ezJson.JSON.GetValueOf("medicaid_aid_code", pReply)
+        Dim aidCode = ezjson.JSON.GetValueOf("medicaid_aid_code", pReply)
         ' The aid code is trimmed, so an all-blank code counts as empty and is written as "N/A".
         If aidCode.Found Then Me.MedicaidAidCode = aidCode.Rval.GetKnownString().Trim()
 
-        Dim dobStrOfAttribute As JSONRval = ezJson.JSON.GetValueOf("dob_yyyymmdd", pReply)
-        If dobStrOfAttribute.Found Then Me.Dob = dobStrOfAttribute.Rval.GetKnownString()
+        Dim dob As JSONRval = ezjson.JSON.GetValueOf("dob_yyyymmdd", pReply)
+        If dob.Found Then Me.Dob = dob.Rval.GetKnownString()
 
-        Dim transIdOfAttribute As JSONRval = ezJson.JSON.GetValueOf("trans_id", pReply)
-        If transIdOfAttribute.Found Then Me.TransId = transIdOfAttribute.Rval.GetKnownString()
+        Dim transId As JSONRval = ezjson.JSON.GetValueOf("trans_id", pReply)
+        If transId.Found Then Me.TransId = transId.Rval.GetKnownString()
 
     End Sub
 
@@ -61,7 +61,7 @@ Public Class AdapEligibilityReply
     Public ReadOnly Status As String
     Public ReadOnly Upi As String
     Public ReadOnly MedicaidId As String
-    Public ReadOnly MedicaidAidCode
+    Public ReadOnly MedicaidAidCode As String
     Public ReadOnly Dob As String
     Public ReadOnly TransId As String
 

@@ -1,6 +1,6 @@
 Imports System.Collections.Generic
 Imports ezemail
-Imports ezLog
+Imports ezlog
 Imports CwCsvHelper
 Imports System.Text
 
@@ -249,7 +249,7 @@ Public Class MedicaidCsvReadWrite
     ''' After all clients done, zip each provider directory and write to pdi queue.
     ''' </summary>
     Public Sub ProcessParamList(mqe As NvMedicaidServiceQueryEngine)
-        ezLog.ezLog.Instance.Log("l2ybm4spip", "Begin param csv reading")
+        ezlog.ezlog.Instance.Log("l2ybm4spip", "Begin param csv reading")
         ' These checks run before the Try, so a missing directory throws to the caller and no
         ' error email is sent.
         If Not IO.Directory.Exists(mWorkingDirectory) Then Throw New Exception("Working directory does not exist: " & mWorkingDirectory)
@@ -323,13 +323,13 @@ Public Class MedicaidCsvReadWrite
                 ' and sends the error email instead.
                 writers.FinishAndPackage(mPdiIncomingFilesDir, mPDISource)
 
-                ezLog.ezLog.Instance.Log("k3p%08@l!#", "Processed " & rowsProcessed.ToString() & " parameter csv rows.")
+                ezlog.ezlog.Instance.Log("k3p%08@l!#", "Processed " & rowsProcessed.ToString() & " parameter csv rows.")
                 Dim replies As String = "Reply Summary"
                 For Each key In allClientBag.Tags()
                     replies &= " | " & key & " = " & allClientBag.Count(key).ToString()
                 Next
-                ezLog.ezLog.Instance.Log("k3p%08@l!#", "All Client Summary Total: " & allClientBag.SumTags().ToString())
-                ezLog.ezLog.Instance.Log("a5r&saawx6", replies)
+                ezlog.ezlog.Instance.Log("k3p%08@l!#", "All Client Summary Total: " & allClientBag.SumTags().ToString())
+                ezlog.ezlog.Instance.Log("a5r&saawx6", replies)
                 Dim sb = New StringBuilder()
                 sb.AppendLine("All Client Summary")
                 sb.AppendLine(allClientBag.ToString())
@@ -353,7 +353,7 @@ Public Class MedicaidCsvReadWrite
 
             ' rowsProcessed identifies the input row that was being handled when the failure
             ' occurred.
-            ezLog.ezLog.Instance.Log("pqimdw&nag", "paramRow " & rowsProcessed.ToString() & " " & ex.Message)
+            ezlog.ezlog.Instance.Log("pqimdw&nag", "paramRow " & rowsProcessed.ToString() & " " & ex.Message)
             Dim sbx As New StringBuilder
             sbx.AppendLine("There was an errror processing client. Job did not run:")
             sbx.AppendLine(ex.Message)

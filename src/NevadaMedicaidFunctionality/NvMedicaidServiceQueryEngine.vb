@@ -1,6 +1,6 @@
 Imports ezjson
-Imports ezRestClient
-Imports ezID
+Imports ezrestclient
+Imports ezid
 
 ''' <summary>
 ''' One instance keeps a single REST client for every call it makes.
@@ -48,7 +48,7 @@ Public Class NvMedicaidServiceQueryEngine
     Private Function getEligByType(pIdType As String, pId As String, pDob As Date) As AdapEligibilityReply
         Dim p As New Dictionary(Of String, JSONValue)
         ' Every request gets a fresh transaction ID.
-        p("trans_id") = New JSONValue(ezID.ezID.NewId(10, False, False))
+        p("trans_id") = New JSONValue(ezid.ezid.NewId(10, False, False))
         p("dob_yyyymmdd") = New JSONValue(pDob.ToString("yyyy-MM-dd"))
         p("unique_id") = New JSONValue(pId)
         p("unique_id_type") = New JSONValue(pIdType)
