@@ -4,7 +4,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Timers;
-using Microsoft.VisualBasic;
 using System.IO;
 
 namespace ezlog
@@ -46,7 +45,7 @@ namespace ezlog
                 map["LineToken"] = new JSONValue(pLineToken);
                 map["UserToken"] = new JSONValue(usertoken);
                 map["Message"] = new JSONValue(pMessage);
-                map["Time"] = new JSONValue(DateAndTime.Now.ToString());
+                map["Time"] = new JSONValue(DateTime.Now.ToString());
                 this.mLogBuff.Add(new JSONObject(map));
                 return usertoken;
             }
@@ -61,7 +60,7 @@ namespace ezlog
 
         public string LogNameToday()
         {
-            return "log" + DateAndTime.Now.ToString("-yyyy-MM-dd") + ".txt";
+            return "log" + DateTime.Now.ToString("-yyyy-MM-dd") + ".txt";
         }
 
         public void Flush()
@@ -79,13 +78,13 @@ namespace ezlog
                     {
                         if (firstWrite)
                         {
-                            Dictionary<string, JSONValue> badge = new Dictionary<string, JSONValue>();
-                            badge["App"] = new JSONValue(this.mAppName);
-                            sw.WriteLine(new JSONObject(badge).ToString());
+                            Dictionary<string, JSONValue> header = new Dictionary<string, JSONValue>();
+                            header["App"] = new JSONValue(this.mAppName);
+                            sw.WriteLine(new JSONObject(header).ToString());
                         }
-                        foreach (var x in this.mLogBuff)
+                        foreach (var entry in this.mLogBuff)
                         {
-                            sw.WriteLine(x.ToString());
+                            sw.WriteLine(entry.ToString());
                         }
                         sw.Flush();
                         // The buffer is cleared while still under the lock, so messages logged
@@ -110,7 +109,7 @@ namespace ezlog
         {
             // Names have the form log-yyyy-MM-dd.txt, so sorting them as text also sorts them by
             // date; reversing puts the newest first.
-            var list = new List<String>(Directory.GetFiles(mLogDirectory, "log-*"));
+            var list = new List<string>(Directory.GetFiles(mLogDirectory, "log-*"));
             if (list.Count > 5)
             {
                 list.Sort();
