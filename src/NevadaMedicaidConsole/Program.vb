@@ -44,14 +44,14 @@ Module Program
             While True
                 Dim recip = siteSettings.Setting("Smpt_Recipient_" & recipientCounter)
                 If recip <> "" Then
-                    toCcList.Add(siteSettings.Setting("Smpt_Recipient_" & recipientCounter))
+                    toCcList.Add(recip)
                 Else
                     Exit While
                 End If
                 recipientCounter += 1
             End While
 
-            Dim mc = ezemail.ezemail.GetEmailNotificationSetup(siteSettings, toCcList)
+            Dim emailSetup = ezemail.ezemail.GetEmailNotificationSetup(siteSettings, toCcList)
 
             Dim dwssSqe As New NvMedicaidServiceQueryEngine(dwssApiUrl)
 
@@ -60,9 +60,9 @@ Module Program
             If siteSettings.Setting("ParamFileSelPattern") <> "" Then
                 ' The pattern matches subfolder names, not file names. Only top-level files in
                 ' each folder are read.
-                For Each Dir As String In IO.Directory.GetDirectories(siteSettings.Setting("ParameterCSVFileDir"), siteSettings.Setting("ParamFileSelPattern"))
-                    For Each File As String In IO.Directory.GetFiles(Dir)
-                        Dim medicaidService As New MedicaidCsvReadWrite(File, csvOutWorkingDir, pdiOutputDir, mc)
+                For Each paramDir As String In IO.Directory.GetDirectories(siteSettings.Setting("ParameterCSVFileDir"), siteSettings.Setting("ParamFileSelPattern"))
+                    For Each paramFile As String In IO.Directory.GetFiles(paramDir)
+                        Dim medicaidService As New MedicaidCsvReadWrite(paramFile, csvOutWorkingDir, pdiOutputDir, emailSetup)
                         ' A file is moved only after processing returns. An exception ends the run
                         ' and leaves the file and its folder in place.
                         medicaidService.ProcessParamList(dwssSqe)
@@ -71,14 +71,14 @@ Module Program
                         End If
                         ' No date prefix is added here; a name already in ProcessedFilesDir gets a
                         ' number, so the earlier file stays.
-                        IO.File.Move(File, MedicaidCsvReadWrite.FreePath(IO.Path.Combine(siteSettings.Setting("ProcessedFilesDir"), IO.Path.GetFileName(File))))
+                        IO.File.Move(paramFile, MedicaidCsvReadWrite.FreePath(IO.Path.Combine(siteSettings.Setting("ProcessedFilesDir"), IO.Path.GetFileName(paramFile))))
                     Next
                     ' Nested subfolders are never read, so a folder that still holds files in them
                     ' is kept.
-                    If Not IO.Directory.EnumerateFiles(Dir, "*", IO.SearchOption.AllDirectories).Any() Then IO.Directory.Delete(Dir, True)
+                    If Not IO.Directory.EnumerateFiles(paramDir, "*", IO.SearchOption.AllDirectories).Any() Then IO.Directory.Delete(paramDir, True)
                 Next
             Else
-                Dim medicaidService As New MedicaidCsvReadWrite(parameterCsvFileName, csvOutWorkingDir, pdiOutputDir, mc)
+                Dim medicaidService As New MedicaidCsvReadWrite(parameterCsvFileName, csvOutWorkingDir, pdiOutputDir, emailSetup)
                 medicaidService.ProcessParamList(dwssSqe)
                 ' The yyyyMMdd prefix keeps runs on different days apart. A second run on the same
                 ' day gets a number after the name.

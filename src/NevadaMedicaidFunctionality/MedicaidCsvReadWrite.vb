@@ -124,7 +124,7 @@ Public Class MedicaidCsvReadWrite
                 w.WriteField("N/A")
                 w.WriteField("N/A")
             End If
-            w.WriteField(IIf(reply.MedicaidAidCode = "", "N/A", reply.MedicaidAidCode).ToString)
+            w.WriteField(If(reply.MedicaidAidCode = "", "N/A", reply.MedicaidAidCode))
 
             w.WriteField(reply.Status)
             w.WriteField(Now.ToString)
@@ -159,7 +159,7 @@ Public Class MedicaidCsvReadWrite
         ''' Writers are finished before zipping so every row is flushed and each file is closed. The
         ''' directory is deleted only after the zip is created.
         ''' </summary>
-        Public Sub Finish(pdiDir As String, pidSource As String)
+        Public Sub Finish(pdiDir As String, pdiSource As String)
             w.Finish()
             If Not IsNothing(annualCSV) Then annualCSV.Finish()
             IO.Compression.ZipFile.CreateFromDirectory(DirPath, FreePath(IO.Path.Combine(pdiDir, GetConformableColumnName(Me.ProviderName) & Now.ToString("_yyyyMMdd_hhmmss") & ".zip")))
@@ -180,13 +180,11 @@ Public Class MedicaidCsvReadWrite
             headers = pHeaders
         End Sub
         Public Sub WritePreApiCallError(providerName As String, csvParamRdr As CwCsvReader, Msg As String)
-            Dim w = getWriter(providerName)
-            w.WritePreApiCallError(csvParamRdr, Msg)
+            getWriter(providerName).WritePreApiCallError(csvParamRdr, Msg)
         End Sub
 
         Public Sub WriteApiReply(providerName As String, csvParamRdr As CwCsvReader, reply As AdapEligibilityReply)
-            Dim w = getWriter(providerName)
-            w.WriteApiReply(csvParamRdr, reply)
+            getWriter(providerName).WriteApiReply(csvParamRdr, reply)
         End Sub
 
         Private Function getWriter(providerName As String) As provWriter
@@ -212,13 +210,13 @@ Public Class MedicaidCsvReadWrite
         Public Function SummaryString() As String
             Dim bagTags As New List(Of String)(writers.Keys)
             bagTags.Sort()
-            Dim some As String = ""
+            Dim summary As String = ""
             For Each tag In bagTags
-                some &= tag & vbCrLf
-                some &= writers(tag).StatusBag.ToString()
-                some &= vbCrLf & vbCrLf
+                summary &= tag & vbCrLf
+                summary &= writers(tag).StatusBag.ToString()
+                summary &= vbCrLf & vbCrLf
             Next
-            Return some
+            Return summary
         End Function
     End Class
 

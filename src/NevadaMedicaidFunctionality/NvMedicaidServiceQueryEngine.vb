@@ -33,8 +33,8 @@ Public Class NvMedicaidServiceQueryEngine
         End If
 
         ' Dashes are removed before the SSN is sent.
-        Dim SsnNoDashes As String = pSsn.Replace("-", "")
-        reply = getEligByType("SSN", SsnNoDashes, pDob)
+        Dim ssnNoDashes As String = pSsn.Replace("-", "")
+        reply = getEligByType("SSN", ssnNoDashes, pDob)
 
         Return reply
     End Function
@@ -57,15 +57,12 @@ Public Class NvMedicaidServiceQueryEngine
 
         If pId.Trim = "" Then
             p("status") = New JSONValue("Empty ID for " & pIdType)
-            Dim reply2 As New AdapEligibilityReply(p)
-            Return reply2
+            Return New AdapEligibilityReply(p)
         End If
 
         Dim rval As HttpClientRval = mRestCln.PostHttpJson(UrlToApiAdapElig, p, 10)
         If rval.IsSuccessResponseCode Then
-            Dim rm As Dictionary(Of String, JSONValue) = rval.ResponseAsJson()
-            Dim reply As New AdapEligibilityReply(rm)
-            Return reply
+            Return New AdapEligibilityReply(rval.ResponseAsJson())
         Else
             Throw New Exception("HTTP Response: " & rval.HttpResponseCode)
         End If

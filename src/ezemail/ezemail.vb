@@ -69,9 +69,7 @@ Public Class ezemail
     Public Shared Function getSecureString(ByVal inputString As String) As System.Security.SecureString
 
         Dim esString As New System.Security.SecureString
-        Dim CharArr As Char() = inputString.ToCharArray
-
-        For Each c As Char In CharArr
+        For Each c As Char In inputString
             esString.AppendChar(c)
         Next
 
@@ -105,11 +103,8 @@ Public Class ezemail
             SecurityOptions = CDbl(sets.Setting("Smpt_EmailSecurityProtocol"))
             If SecurityOptions = Double.MinValue Then SecurityOptions = 1
 
-            Dim EmailNotificationSetup As jEmailNotificationSetup = Nothing
-            EmailNotificationSetup = New jEmailNotificationSetup(sets.Setting("Smpt_EmailServer"), IIf(CDbl(sets.Setting("Smpt_EmailReqAuth")) = 0, False, True), sets.Setting("Smpt_EmailUserName"), sets.Setting("Smpt_Enc_EPwd"),
-                                                                recipientList, IIf(CDbl(sets.Setting("Smpt_EmailReqSSL")) = 0, False, True), sets.Setting("Smpt_FromEmail"), CInt(sets.Setting("Smpt_EmailServerPort")), CInt(SecurityOptions))
-
-            Return EmailNotificationSetup
+            Return New jEmailNotificationSetup(sets.Setting("Smpt_EmailServer"), IIf(CDbl(sets.Setting("Smpt_EmailReqAuth")) = 0, False, True), sets.Setting("Smpt_EmailUserName"), sets.Setting("Smpt_Enc_EPwd"),
+                                               recipientList, IIf(CDbl(sets.Setting("Smpt_EmailReqSSL")) = 0, False, True), sets.Setting("Smpt_FromEmail"), CInt(sets.Setting("Smpt_EmailServerPort")), CInt(SecurityOptions))
 
         Catch ex As Exception
             Console.WriteLine(ex)
@@ -134,9 +129,7 @@ Public Class ezemail
 
         Try
             Try
-                Dim msg As MimeKit.MimeMessage
-
-                msg = New MimeKit.MimeMessage
+                Dim msg As New MimeKit.MimeMessage
 
                 Try
                     msg.From.Add(New MimeKit.MailboxAddress("", EMSetup.FromEmail))

@@ -3,9 +3,9 @@ Imports System.Web
 Public Class HttpClientRval
     Public ReadOnly HttpResponseCode As String
     Public ReadOnly HttpBody As String
-    Public Sub New(httpResponseCode_ As String, httpBody_ As String)
-        HttpResponseCode = httpResponseCode_
-        HttpBody = httpBody_
+    Public Sub New(pHttpResponseCode As String, pHttpBody As String)
+        HttpResponseCode = pHttpResponseCode
+        HttpBody = pHttpBody
     End Sub
     Public Function IsSuccessResponseCode() As Boolean
         Try
@@ -61,7 +61,7 @@ Public Class RestClientWithCookies
         Dim respStr As String = resp.Result.Content.ReadAsStringAsync.Result
         ' StatusCode is an enum, and VB converts it to its numeric text, such as "200", which is
         ' the form IsSuccessResponseCode parses.
-        Dim rVal As New HttpClientRval(resp.Result.StatusCode, resp.Result.Content.ReadAsStringAsync.Result)
+        Dim rVal As New HttpClientRval(resp.Result.StatusCode, respStr)
         Return rVal
     End Function
 
